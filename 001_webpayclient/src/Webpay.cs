@@ -138,7 +138,8 @@ namespace webpay.client
 
             /// <summary>
             /// Disposes the pooled stream when the wrapper is collected. A wrapper still in the
-            /// queue stays reachable, so this only runs after it has been dequeued and dropped.
+            /// queue stays reachable, and a dequeued one has handed its stream on, so this only
+            /// disposes a stream that was never taken back out of the pool.
             /// </summary>
             ~ManagedConnection()
             {
@@ -789,6 +790,8 @@ namespace webpay.client
 
                 mConnObject = (Webpay.ManagedConnection)tryHold;
                 this.sslStream = mConnObject.theSslStream;
+                // The dropped wrapper's finalizer must not dispose the stream now in use.
+                mConnObject.theSslStream = null;
 
                 return true;
             }
@@ -989,7 +992,15 @@ namespace webpay.client
             DebugMessage("Is Mutually Authenticated:   " + sslStream.IsMutuallyAuthenticated.ToString());
             DebugMessage("IsServer:                    " + sslStream.IsServer.ToString());
             DebugMessage("Hash Algorithm:              " + sslStream.HashAlgorithm);
-            DebugMessage("Hash Strength:               " + sslStream.HashStrength);
+            try
+            {
+                DebugMessage("Hash Strength:               " + sslStream.HashStrength);
+            }
+            catch (System.ArgumentOutOfRangeException ex)
+            {
+                // Mono throws here after every handshake; the connection itself is good.
+                DebugMessage("Hash Strength:               not reported (" + ex.Message + ")");
+            }
             DebugMessage("Cipher Algorithm:            " + sslStream.CipherAlgorithm);
             DebugMessage("Cipher Strength:             " + sslStream.CipherStrength);
             DebugMessage("Key Exchange Algorithm:      " + sslStream.KeyExchangeAlgorithm);
