@@ -163,8 +163,7 @@ namespace webpay.client
         }
         /// <summary>
         /// The finalizer closes this instance's stream and socket. A stream that was handed to the
-        /// pool is shared with a ManagedConnection, so it can be closed here while it is still
-        /// queued.
+        /// pool is no longer this instance's, so it stays open in the queue.
         /// </summary>
         ~Webpay()
         {
@@ -806,6 +805,10 @@ namespace webpay.client
                 DebugMessage("Returning Connection to Queue");
                 mConnObject = new Webpay.ManagedConnection(this.sslStream);
                 innerQ.Enqueue(mConnObject);
+                // The pool owns the stream and its socket now, so this instance's finalizer must
+                // not close them under the next instance that takes them.
+                this.sslStream = null;
+                this.theTcpClient = null;
             }
             else
             {

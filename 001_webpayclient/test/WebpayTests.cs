@@ -105,7 +105,7 @@ public class WebpayTests : IDisposable
     public void FailureAfterTheReferenceLeadsToAStatusCheck()
     {
         this.gateway.Approve = true;
-        this.gateway.DropAfterCompletion = 1;
+        this.gateway.DropAnswers = 1;
         Webpay purchase = this.webpay("localhost", "PURCHASE");
         purchase.execute();
 

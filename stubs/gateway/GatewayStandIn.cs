@@ -22,9 +22,9 @@ namespace webpay.stub
 
         /// <summary>Set only by a test's own call: approve instead of decline.</summary>
         public System.Boolean Approve = false;
-        /// <summary>Set only by a test's own call: for this many completions the result is kept
-        /// but the connection is dropped before it is sent.</summary>
-        public System.Int32 DropAfterCompletion = 0;
+        /// <summary>Set only by a test's own call: this many answers to a completion or a STATUS
+        /// are not sent, and the connection is dropped instead; a completion's result is kept.</summary>
+        public System.Int32 DropAnswers = 0;
         /// <summary>The port it listens on, chosen by the system when 0 was asked for.</summary>
         public readonly System.Int32 Port;
         /// <summary>Connections accepted so far.</summary>
@@ -114,12 +114,11 @@ namespace webpay.stub
                     stored = new TransactionBundle();
                     stored.setValue("ERROR", "No transaction with TXNREFERENCE [" + request.TxnReference + "]");
                 }
-                this.send(sslStream, stored);
-                return true;
+                return this.send(sslStream, stored);
             }
 
             request.setValue("TXNREFERENCE", DateTime.Now.ToString("yyyyMMddHHmmss") + Interlocked.Increment(ref this.transactions).ToString("D6"));
-            this.send(sslStream, request);
+            this.sendData(sslStream, request);
 
             TransactionBundle result = TransactionBundle.getTransactionBundle(sslStream);
             System.String reference = result.TxnReference;
@@ -140,16 +139,24 @@ namespace webpay.stub
             {
                 this.results[reference] = result;
             }
-            if (this.DropAfterCompletion > 0)
+            return this.send(sslStream, result) && keepAlive;
+        }
+        /// <summary>
+        /// Sends an answer, or drops the connection instead while DropAnswers lasts. Returns
+        /// whether it was sent.
+        /// </summary>
+        private System.Boolean send(SslStream sslStream, TransactionBundle bundle)
+        {
+            if (this.DropAnswers > 0)
             {
-                this.DropAfterCompletion--;
-                Console.WriteLine("Dropped the connection before the answer to " + reference);
+                this.DropAnswers--;
+                Console.WriteLine("Dropped the connection instead of the answer to " + bundle.TxnReference);
                 return false;
             }
-            this.send(sslStream, result);
-            return keepAlive;
+            this.sendData(sslStream, bundle);
+            return true;
         }
-        private void send(SslStream sslStream, TransactionBundle bundle)
+        private void sendData(SslStream sslStream, TransactionBundle bundle)
         {
             Console.WriteLine("Answer:   " + bundle.toLogString());
             System.Byte[] data = SupportClass.ToByteArray(bundle.toEndString());
