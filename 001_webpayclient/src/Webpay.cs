@@ -305,7 +305,7 @@ namespace webpay.client
                             DebugMessage("Begin Authentication");
                             // checkCertificateRevocation is false, so only OnCertificateValidation
                             // decides whether the server certificate is accepted.
-                            this.sslStream.AuthenticateAsClient(_hostName, clientCertificates, System.Security.Authentication.SslProtocols.Tls12 | System.Security.Authentication.SslProtocols.Default, false);
+                            this.sslStream.AuthenticateAsClient(_hostName, clientCertificates, System.Security.Authentication.SslProtocols.Tls12, false);
                             DebugMessage("Finished Authentication");
 
                             if (this.sslStream.IsAuthenticated)

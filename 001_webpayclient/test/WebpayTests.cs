@@ -90,6 +90,13 @@ public class WebpayTests : IDisposable
     }
 
     [Fact]
+    public void GatewayOfferingOnlyTls10IsNotConnectedTo()
+    {
+        this.gateway.Protocols = System.Security.Authentication.SslProtocols.Tls;
+        Assert.Throws<ConnectException>(() => this.webpay("localhost", "PURCHASE").execute());
+    }
+
+    [Fact]
     public void SecondTransactionReusesTheKeptAliveConnection()
     {
         Webpay first = this.webpay("localhost", "PURCHASE");

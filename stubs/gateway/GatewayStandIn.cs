@@ -25,6 +25,8 @@ namespace webpay.stub
         /// <summary>Set only by a test's own call: this many answers to a completion or a STATUS
         /// are not sent, and the connection is dropped instead; a completion's result is kept.</summary>
         public System.Int32 DropAnswers = 0;
+        /// <summary>Set only by a test's own call: the protocols the handshake offers.</summary>
+        public SslProtocols Protocols = SslProtocols.Tls12;
         /// <summary>The port it listens on, chosen by the system when 0 was asked for.</summary>
         public readonly System.Int32 Port;
         /// <summary>Connections accepted so far.</summary>
@@ -82,7 +84,7 @@ namespace webpay.stub
             {
                 try
                 {
-                    sslStream.AuthenticateAsServer(this.certificate, true, SslProtocols.Tls12, false);
+                    sslStream.AuthenticateAsServer(this.certificate, true, this.Protocols, false);
                     while (this.exchange(sslStream))
                     {
                     }
