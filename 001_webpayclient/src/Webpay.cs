@@ -568,6 +568,11 @@ namespace webpay.client
             catch (TimeoutException tex)
             {
                 DebugMessage("The execute method has timed out. [" + tex.Message + "]");
+                // The aborted worker leaves its connection mid-exchange, so it is closed here.
+                if (this.sslStream != null)
+                {
+                    this.sslStream.Close();
+                }
                 // Checks the results, not the request bundle. Only a reference returned by the
                 // gateway counts.
                 if (this.getValue("TXNREFERENCE") != null)
@@ -1033,18 +1038,26 @@ namespace webpay.client
         /// <summary>
         /// Runs the action on a thread-pool thread and waits up to the timeout. On success
         /// EndInvoke rethrows any exception the action raised, so errors from doExecute reach
-        /// execute unchanged. On timeout the worker thread is aborted and a TimeoutException is
-        /// thrown; whatever the action had done by then, such as a request already written, stays
-        /// done.
+        /// execute unchanged. On timeout a TimeoutException is thrown: a worker that has started
+        /// is aborted, and whatever it had done by then, such as a request already written, stays
+        /// done; one that has not started yet never runs the action.
         /// </summary>
         private static void CallWithTimeout(Action action, int timeoutMilliseconds)
         {
             Thread threadToKill = null;
+            System.Boolean timedOut = false;
             Action wrappedAction = () =>
             {
                 // Captured so the timeout path can abort the worker. It is only set once the
-                // delegate starts running.
-                threadToKill = Thread.CurrentThread;
+                // delegate starts running, and a busy thread pool may start it after the timeout.
+                lock (action)
+                {
+                    if (timedOut)
+                    {
+                        return;
+                    }
+                    threadToKill = Thread.CurrentThread;
+                }
                 action();
             };
 
@@ -1055,7 +1068,14 @@ namespace webpay.client
             }
             else
             {
-                threadToKill.Abort();
+                lock (action)
+                {
+                    timedOut = true;
+                    if (threadToKill != null)
+                    {
+                        threadToKill.Abort();
+                    }
+                }
                 throw new TimeoutException();
             }
         }

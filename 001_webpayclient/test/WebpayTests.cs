@@ -1,5 +1,7 @@
 using System;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using webpay.client;
 using webpay.stub;
 using Xunit;
@@ -94,6 +96,26 @@ public class WebpayTests : IDisposable
     {
         this.gateway.Protocols = System.Security.Authentication.SslProtocols.Tls;
         Assert.Throws<ConnectException>(() => this.webpay("localhost", "PURCHASE").execute());
+    }
+
+    [Fact]
+    public void ExecuteThatRunsOutOfTimeIsATimeoutExceptionAndClosesItsConnection()
+    {
+        // Takes connections and never answers, so each handshake waits out the read timeout
+        // (20000 ms in App.config) until execute's own (30000 ms) ends the second one.
+        TcpListener silent = new TcpListener(IPAddress.Loopback, 0);
+        silent.Start();
+        Webpay purchase = this.webpay("localhost;localhost", "PURCHASE");
+        purchase.setPort(((IPEndPoint)silent.LocalEndpoint).Port);
+        Assert.Throws<TimeoutException>(() => purchase.execute());
+
+        silent.AcceptSocket();
+        Socket second = silent.AcceptSocket();
+        second.ReceiveTimeout = 5000;
+        while (second.Receive(new System.Byte[4096]) > 0)
+        {
+        }
+        silent.Stop();
     }
 
     [Fact]
