@@ -762,15 +762,19 @@ namespace webpay.client
                 throw new System.ArgumentException(SERVER_ADDRESS_ERROR);
             }
 
-            //get the Queue from the Hashtable
-            innerQ = (System.Collections.Queue)Webpay.connectionsHT[this.certificatePath + this.serverPort + this.servers[0]];
-
-            //if there isn't one - create one and place into Hashtable.
-            if (innerQ == null)
+            // Locked so that two first transactions for one key don't both add a queue.
+            lock (Webpay.connectionsHT.SyncRoot)
             {
-                DebugMessage("No Connections... lets initialise the queue");
-                innerQ = System.Collections.Queue.Synchronized(new Queue(10));
-                Webpay.connectionsHT.Add(this.certificatePath + this.serverPort + this.servers[0], innerQ);
+                //get the Queue from the Hashtable
+                innerQ = (System.Collections.Queue)Webpay.connectionsHT[this.certificatePath + this.serverPort + this.servers[0]];
+
+                //if there isn't one - create one and place into Hashtable.
+                if (innerQ == null)
+                {
+                    DebugMessage("No Connections... lets initialise the queue");
+                    innerQ = System.Collections.Queue.Synchronized(new Queue(10));
+                    Webpay.connectionsHT.Add(this.certificatePath + this.serverPort + this.servers[0], innerQ);
+                }
             }
 
             //If this is a get, no else required
