@@ -725,7 +725,7 @@ namespace webpay.client
         {
             this.sendData(this.bundle.toEndString());
 
-            TransactionBundle tb = readStuff();
+            TransactionBundle tb = readBundle();
 
             DebugMessage("initTransaction: Sending Request");
 
@@ -859,7 +859,7 @@ namespace webpay.client
                 DebugMessage("completeTransaction: starting");
                 this.sendData(this.results.toEndString());
 
-                this.results = this.readStuff();
+                this.results = this.readBundle();
 
                 this.logBasicDetails();
 
@@ -906,7 +906,7 @@ namespace webpay.client
 	        }
         }
 
-        private TransactionBundle readStuff()
+        private TransactionBundle readBundle()
         {
             return TransactionBundle.getTransactionBundle(this.sslStream);
         }
