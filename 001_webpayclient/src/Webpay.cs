@@ -235,7 +235,7 @@ namespace webpay.client
         private void connect()
         {
             System.Net.IPAddress[] iNets = null;
-            System.Exception exxx = null;
+            System.Exception lastException = null;
 
             if ((this.servers == null) || (this.servers.Length < 1))
             {
@@ -362,7 +362,7 @@ namespace webpay.client
                         DebugMessage(ee.Source);
                         DebugMessage(ee.Message);
 
-                        exxx = ee;
+                        lastException = ee;
                         continue;
                     }
                     // Reached only after a handshake with no exception. An unauthenticated stream
@@ -371,16 +371,9 @@ namespace webpay.client
                 }
             }
 
-            Exception connectException = null;
-
-            if (exxx != null)
+            if (lastException != null)
             {
-                connectException = exxx;
-            }
-
-            if (connectException != null)
-            {
-                throw new ConnectException(connectException.Message);
+                throw new ConnectException(lastException.Message);
             }
             else
             {
