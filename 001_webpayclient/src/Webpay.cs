@@ -260,20 +260,13 @@ namespace webpay.client
                         DebugMessage("Inets: " +iNets[j]);
                         try
                         {
-                            System.Int32 _port = this.serverPort;
-                            System.String _hostName = this.servers[i];
-                            System.String _certificatePath = this.certificatePath;
-                            System.String _certificatePassword = this.certificatePassword;
-
                             // This connects by host name, not by iNets[j], so each pass of the
                             // inner loop repeats the same connection once per resolved address.
-                            this.theTcpClient = new System.Net.Sockets.TcpClient(_hostName, _port);
+                            this.theTcpClient = new System.Net.Sockets.TcpClient(this.servers[i], this.serverPort);
 
-                            System.Net.Security.RemoteCertificateValidationCallback m_RemoteCertificateValidationCallback = new System.Net.Security.RemoteCertificateValidationCallback(this.OnCertificateValidation);
-
-                            DebugMessage("Connection to: " + _hostName + ":" + _port);
+                            DebugMessage("Connection to: " + this.servers[i] + ":" + this.serverPort);
                             //Create and Open SSL Stream returning false means cancel
-                            this.sslStream = new System.Net.Security.SslStream(this.theTcpClient.GetStream(), false, m_RemoteCertificateValidationCallback);
+                            this.sslStream = new System.Net.Security.SslStream(this.theTcpClient.GetStream(), false, this.OnCertificateValidation);
                             this.sslStream.ReadTimeout = this.getSslTimeoutRead();
                             this.sslStream.WriteTimeout = this.getSslTimeoutWrite();
 
@@ -287,14 +280,14 @@ namespace webpay.client
                             // X509KeyStorageFlags value.
                             if (thisFlag == AvailableFlags.None)
                             {
-                                cert = new X509Certificate(_certificatePath, _certificatePassword);
+                                cert = new X509Certificate(this.certificatePath, this.certificatePassword);
                                 DebugMessage("Certificate loaded (a)");
 
                             }
                             else
                             {
                                 X509KeyStorageFlags writeFlag = this.getX509KeyStorageFlagType(thisFlag);
-                                cert = new X509Certificate(_certificatePath, _certificatePassword, writeFlag);
+                                cert = new X509Certificate(this.certificatePath, this.certificatePassword, writeFlag);
 
                                 DebugMessage("Certificate loaded with " + writeFlag);
                             }
@@ -305,12 +298,12 @@ namespace webpay.client
                             DebugMessage("Begin Authentication");
                             // checkCertificateRevocation is false, so only OnCertificateValidation
                             // decides whether the server certificate is accepted.
-                            this.sslStream.AuthenticateAsClient(_hostName, clientCertificates, System.Security.Authentication.SslProtocols.Tls12, false);
+                            this.sslStream.AuthenticateAsClient(this.servers[i], clientCertificates, System.Security.Authentication.SslProtocols.Tls12, false);
                             DebugMessage("Finished Authentication");
 
                             if (this.sslStream.IsAuthenticated)
                             {
-                                this.showSslInfo(_hostName, this.sslStream);
+                                this.showSslInfo(this.servers[i], this.sslStream);
                             }
                             else
                             {
