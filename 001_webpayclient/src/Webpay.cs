@@ -102,7 +102,7 @@ namespace webpay.client
         private static System.Collections.Hashtable connectionsHT = System.Collections.Hashtable.Synchronized(new System.Collections.Hashtable());
 
         //Instance Variables
-        private System.String lastTxnRef = new StringBuilder().ToString();
+        private System.String lastTxnRef = "";
         private System.Net.Security.SslStream sslStream;
         private System.Net.Sockets.TcpClient theTcpClient;
 
@@ -454,7 +454,7 @@ namespace webpay.client
             }
             DebugMessage("Timeout value " + propertyName + " set to [" + timeoutValue + "];");
 
-            return (timeoutValue);
+            return timeoutValue;
         }
         /// <summary>
         /// Read from config once and kept in a static field. Because a value of 0 means "not
@@ -593,7 +593,7 @@ namespace webpay.client
 
             // A STATUS request is answered in the first round trip, so there is no completion
             // step. The connection is not handed back to the pool on this path.
-            if (STATUS.ToUpper().Equals(this.bundle.getValue(TRANSACTIONTYPE).ToUpper()))
+            if (STATUS.Equals(this.bundle.getValue(TRANSACTIONTYPE).ToUpper()))
             {
                 return;
             }
@@ -681,7 +681,7 @@ namespace webpay.client
             // not an error.
             System.Boolean hasConnections = this.manageConnection(GET_CONNECTION);
 
-            if (hasConnections == false)
+            if (!hasConnections)
             {
                 return this.disconnectedInitTransaction();
             }
@@ -795,7 +795,7 @@ namespace webpay.client
 
             // Queue.Synchronized locks each call on its own, so the Count check and the Enqueue
             // are separate steps, and concurrent returns can push the queue a little past 10.
-            if (innerQ.Count < 10 & serverKeepAliveFlag == true)
+            if (innerQ.Count < 10 && serverKeepAliveFlag)
             {
                 DebugMessage("Returning Connection to Queue");
                 mConnObject = new Webpay.ManagedConnection(this.sslStream);
@@ -809,7 +809,7 @@ namespace webpay.client
             {
                 //close it
                 String debugClosingMessage;
-                if (serverKeepAliveFlag == true) {
+                if (serverKeepAliveFlag) {
                     debugClosingMessage = "Queue Full, closing connection";
                 } else {
                     debugClosingMessage = "Server Reports Keepalive Not Supported, Closing";
@@ -929,7 +929,7 @@ namespace webpay.client
         {
             if (name.Equals("DEBUG"))
             {
-                Webpay.debuggingOn = (val.Equals(TRUE) || val.Equals("ON") == true) ? true : false;
+                Webpay.debuggingOn = val.Equals(TRUE) || val.Equals("ON");
             }
             else
             {
