@@ -901,17 +901,13 @@ namespace webpay.client
             return this.results.toLogString();
         }
 
-        /// <summary>
-        /// The string goes through the sbyte conversion and back before writing. The length written
-        /// is the sbyte array's length.
-        /// </summary>
         private void sendData(System.String data)
         {
             try
             {
                 DebugMessage("Sending data.");
-                System.SByte[] sbyteData = SupportClass.ToSByteArray(SupportClass.ToByteArray(data));
-                this.sslStream.Write(SupportClass.ToByteArray(sbyteData), 0, sbyteData.Length);
+                System.Byte[] byteData = Encoding.UTF8.GetBytes(data);
+                this.sslStream.Write(byteData, 0, byteData.Length);
                 this.sslStream.Flush();
             }
             catch (System.Exception ex)

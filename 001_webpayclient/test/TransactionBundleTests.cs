@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Text;
 using webpay.client;
 using Xunit;
 
@@ -7,7 +8,7 @@ public class TransactionBundleTests
 {
     private static MemoryStream streamOf(System.String text)
     {
-        return new MemoryStream(SupportClass.ToByteArray(SupportClass.ToSByteArray(SupportClass.ToByteArray(text))));
+        return new MemoryStream(Encoding.UTF8.GetBytes(text));
     }
 
     [Fact]

@@ -8,6 +8,7 @@ using System.Net.Security;
 using System.Net.Sockets;
 using System.Security.Authentication;
 using System.Security.Cryptography.X509Certificates;
+using System.Text;
 using System.Threading;
 
 using webpay.client;
@@ -161,7 +162,7 @@ namespace webpay.stub
         private void sendData(SslStream sslStream, TransactionBundle bundle)
         {
             Console.WriteLine("Answer:   " + bundle.toLogString());
-            System.Byte[] data = SupportClass.ToByteArray(bundle.toEndString());
+            System.Byte[] data = Encoding.UTF8.GetBytes(bundle.toEndString());
             sslStream.Write(data, 0, data.Length);
             sslStream.Flush();
         }
