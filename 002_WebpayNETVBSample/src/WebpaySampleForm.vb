@@ -70,7 +70,7 @@ Public Class WebpaySampleForm
         If Not String.IsNullOrEmpty( fieldValue ) Then
         ' The width is a string so it can be spliced into the format: "{0,-18} : {1,-18}".
         ' "Result" (6 chars) is padded with 12 spaces so the colons line up.
-        txtResults.AppendText(String.Format(vbCrLf + "{0,-" & OUTPUT_COLUMN_WIDTH & "} : {1,-18}", fieldTitle, fieldValue))
+        txtResults.AppendText(String.Format(vbCrLf + "{0,-" & OUTPUT_COLUMN_WIDTH & "} : {1,-" & OUTPUT_COLUMN_WIDTH & "}", fieldTitle, fieldValue))
         End If
     End Sub
 
